@@ -102,6 +102,7 @@ Public Class FrmReport41
             ' The plan list must be filled first, because LoadOulData reads
             ' DDLPlanName.SelectedValue to pick the year and plan for the outlay list.
             Call LoadPlanData()
+            Call GetProviesPlan()
             Call LoadOulData()
         End If
     End Sub
