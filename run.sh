@@ -88,7 +88,13 @@ case "${1:-}" in
     dotnet build -nologo -v q tests/UITelreLioWeb.Tests/UITelreLioWeb.Tests.vbproj
     start tests/UITelreLioWeb.Tests/Seed.sql
     trap stop EXIT
-    mono tests/UITelreLioWeb.Tests/bin/Debug/net48/UITelreLioWeb.Tests.exe "--result=$RUN/TestResult.xml"
+    runner="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+    status=0
+    mono "$runner" tests/UITelreLioWeb.Tests/bin/Debug/net48/UITelreLioWeb.Tests.dll | tee "$RUN/test.log" || status=$?
+    # The runner's summary as the plain closing line: N passed, N failed.
+    sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$RUN/test.log" \
+      | awk '{ print ($1 - $2 - $3 - $4) " passed, " ($2 + $3) " failed" }'
+    exit $status
     ;;
   *) echo "usage: $0 start|stop|test|build" >&2; exit 2 ;;
 esac

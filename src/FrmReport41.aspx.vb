@@ -275,7 +275,7 @@ Public Class FrmReport41
                 SDate = WebDateFun.StrToDate(DateStr, 1)
                 EDate = WebDateFun.StrToDate(DateStr, 31)
             End If
-            filterSql = filterSql & "  AND (ISNULL( A.plnCreateDate,'')<='" & EDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & SDate & "') "
+            filterSql = filterSql & "  AND (ISNULL( A.plnCreateDate,'')<='" & EDate & "' AND ( ISNULL(A.plnStopFlag,'')<>'Y' OR A.plnStopDate>'" & SDate & "')) "
         End If
 
         If Code <> Nothing Then
