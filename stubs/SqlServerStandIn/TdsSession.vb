@@ -269,7 +269,7 @@ Public Class TdsSession
                 ms.Write(Done(&HFE, 0, 0, 0))
             End If
             Return ms.ToArray()
-        Catch ex As NpgsqlException
+        Catch ex As Exception
             Dim message As String = If(TypeOf ex Is PostgresException, CType(ex, PostgresException).MessageText, ex.Message)
             Console.Error.WriteLine("error: " & message)
             Return ErrorToken(message).Concat(Done(If(isRpc, &HFE, &HFD), 2, 0, 0)).ToArray()
