@@ -469,146 +469,151 @@ Public Class FrmReport41
         ' 計算出計畫、業務、屬性科目層級數
         Dim SqlCnPlan As SqlConnection = MsDbFun.NewConn()
         ' This connection is shared by the level lookup, GetBgtDT (which creates and drops its
-        ' temp table on it) and GetReport41DT. It is closed only after both data queries.
+        ' temp table on it) and GetReport41DT. It is closed after both data queries, or when building
+        ' the report fails.
         SqlCnPlan.Open()
-        ' Version 0 means any year to the data queries, but the level lookup still needs a code
-        ' version, so the working year stands in.
-        Dim dtPlanOulLevel As DataTable = GetPlanOulLevel(IIf(Val(strPlanCodeVer) = 0, intDefYear, Val(strPlanCodeVer)), strPlanCode, strOulCode, SqlCnPlan)
+        Dim dt As DataTable
+        Try
+            ' Version 0 means any year to the data queries, but the level lookup still needs a code
+            ' version, so the working year stands in.
+            Dim dtPlanOulLevel As DataTable = GetPlanOulLevel(IIf(Val(strPlanCodeVer) = 0, intDefYear, Val(strPlanCodeVer)), strPlanCode, strOulCode, SqlCnPlan)
 
-        Dim strPlanLevel As String = "1", strOulLevel As String = "1"
-        ' The level query selects without FROM, so it always returns one row. A plan or outlay
-        ' code that is not found, or is empty, gives level 1 through ISNULL.
-        If dtPlanOulLevel.Rows.Count > 0 Then
-            strPlanLevel = dtPlanOulLevel.Rows(0).Item("plnLevel")
-            strOulLevel = dtPlanOulLevel.Rows(0).Item("oulLevel")
-        End If
+            Dim strPlanLevel As String = "1", strOulLevel As String = "1"
+            ' The level query selects without FROM, so it always returns one row. A plan or outlay
+            ' code that is not found, or is empty, gives level 1 through ISNULL.
+            If dtPlanOulLevel.Rows.Count > 0 Then
+                strPlanLevel = dtPlanOulLevel.Rows(0).Item("plnLevel")
+                strOulLevel = dtPlanOulLevel.Rows(0).Item("oulLevel")
+            End If
 
-        ' 取得單位名稱
-        If strAcvBgtDepCode <> "" Then
-            strAcvBgtDepName = GetBgtDepName(strAcvBgtDepCode)
-        Else
-            strAcvBgtDepName = "全部"
-        End If
+            ' 取得單位名稱
+            If strAcvBgtDepCode <> "" Then
+                strAcvBgtDepName = GetBgtDepName(strAcvBgtDepCode)
+            Else
+                strAcvBgtDepName = "全部"
+            End If
 
-        ' 取得資料
-        Dim dtBgt As DataTable = GetBgtDT(intDefYear, strEDate, strBgtKind, Val(strPlanCodeVer), strAcvBgtDepCode, strPlanCode, strOulCode, strPayName, strAcmWordNum, strAcmKind, strPlanLevel, strOulLevel, SqlCnPlan)
-        ' The empty argument leaves parAdjMoneyAccKindSeparateFlag False, so GetSelectTxt uses the
-        ' combined adjustment columns.
-        Dim dt As DataTable = GetReport41DT(strEDate, strAcvBgtDepCode, Val(strPlanCodeVer), strPlanCode, strOulCode, strPayName, strAcmWordNum, acmPass, acvPPass, strAcmKind, , SqlCnPlan)
+            ' 取得資料
+            Dim dtBgt As DataTable = GetBgtDT(intDefYear, strEDate, strBgtKind, Val(strPlanCodeVer), strAcvBgtDepCode, strPlanCode, strOulCode, strPayName, strAcmWordNum, strAcmKind, strPlanLevel, strOulLevel, SqlCnPlan)
+            ' The empty argument leaves parAdjMoneyAccKindSeparateFlag False, so GetSelectTxt uses the
+            ' combined adjustment columns.
+            dt = GetReport41DT(strEDate, strAcvBgtDepCode, Val(strPlanCodeVer), strPlanCode, strOulCode, strPayName, strAcmWordNum, acmPass, acvPPass, strAcmKind, , SqlCnPlan)
 
-        ' 新增欄位
-        dt.Columns.Add("列印日期", Type.GetType("System.String"))
-        dt.Columns.Add("資料日期", Type.GetType("System.String"))
-        dt.Columns.Add("全年預算數經常門", Type.GetType("System.String"))
-        dt.Columns.Add("全年預算數資本門", Type.GetType("System.String"))
-        dt.Columns.Add("全年預算數", Type.GetType("System.String"))
-        dt.Columns.Add("增減調整數經常門", Type.GetType("System.String"))
-        dt.Columns.Add("增減調整數資本門", Type.GetType("System.String"))
-        dt.Columns.Add("增減調整數", Type.GetType("System.String"))
-        dt.Columns.Add("全年可用數經常門", Type.GetType("System.String"))
-        dt.Columns.Add("全年可用數資本門", Type.GetType("System.String"))
-        dt.Columns.Add("全年可用數", Type.GetType("System.String"))
-        dt.Columns.Add("全年簽證數經常門", Type.GetType("System.String"))
-        dt.Columns.Add("全年簽證數資本門", Type.GetType("System.String"))
-        dt.Columns.Add("全年簽證數", Type.GetType("System.String"))
-        dt.Columns.Add("保留標餘款經常門", Type.GetType("System.String"))
-        dt.Columns.Add("保留標餘款資本門", Type.GetType("System.String"))
-        dt.Columns.Add("保留標餘款", Type.GetType("System.String"))
-        dt.Columns.Add("剩餘可用數經常門", Type.GetType("System.String"))
-        dt.Columns.Add("剩餘可用數資本門", Type.GetType("System.String"))
-        dt.Columns.Add("剩餘可用數", Type.GetType("System.String"))
-        dt.Columns.Add("預算來源", Type.GetType("System.String"))
-        dt.Columns.Add("經費單位", Type.GetType("System.String"))
+            ' 新增欄位
+            dt.Columns.Add("列印日期", Type.GetType("System.String"))
+            dt.Columns.Add("資料日期", Type.GetType("System.String"))
+            dt.Columns.Add("全年預算數經常門", Type.GetType("System.String"))
+            dt.Columns.Add("全年預算數資本門", Type.GetType("System.String"))
+            dt.Columns.Add("全年預算數", Type.GetType("System.String"))
+            dt.Columns.Add("增減調整數經常門", Type.GetType("System.String"))
+            dt.Columns.Add("增減調整數資本門", Type.GetType("System.String"))
+            dt.Columns.Add("增減調整數", Type.GetType("System.String"))
+            dt.Columns.Add("全年可用數經常門", Type.GetType("System.String"))
+            dt.Columns.Add("全年可用數資本門", Type.GetType("System.String"))
+            dt.Columns.Add("全年可用數", Type.GetType("System.String"))
+            dt.Columns.Add("全年簽證數經常門", Type.GetType("System.String"))
+            dt.Columns.Add("全年簽證數資本門", Type.GetType("System.String"))
+            dt.Columns.Add("全年簽證數", Type.GetType("System.String"))
+            dt.Columns.Add("保留標餘款經常門", Type.GetType("System.String"))
+            dt.Columns.Add("保留標餘款資本門", Type.GetType("System.String"))
+            dt.Columns.Add("保留標餘款", Type.GetType("System.String"))
+            dt.Columns.Add("剩餘可用數經常門", Type.GetType("System.String"))
+            dt.Columns.Add("剩餘可用數資本門", Type.GetType("System.String"))
+            dt.Columns.Add("剩餘可用數", Type.GetType("System.String"))
+            dt.Columns.Add("預算來源", Type.GetType("System.String"))
+            dt.Columns.Add("經費單位", Type.GetType("System.String"))
 
-        ' An empty result still gets one blank row, so the header fields have a row to land on.
-        If dt.Rows.Count = 0 Then
-            Dim dr As DataRow = dt.NewRow()
-            dt.Rows.Add(dr)
-        End If
+            ' An empty result still gets one blank row, so the header fields have a row to land on.
+            If dt.Rows.Count = 0 Then
+                Dim dr As DataRow = dt.NewRow()
+                dt.Rows.Add(dr)
+            End If
 
-        ' dt.Rows(0) is the first row returned. The query sets no order, so the header fields may
-        ' sit on the '總計' row or on a case row.
-        dt.Rows(0).Item("資料日期") = strDesc
-        ' Print date in Minguo form; e.g. 5 July 2024 gives "113/07/05".
-        dt.Rows(0).Item("列印日期") = (Now.Year - 1911) & "/" & Format(Now.Date, "MM/dd")
+            ' dt.Rows(0) is the first row returned. The query sets no order, so the header fields may
+            ' sit on the '總計' row or on a case row.
+            dt.Rows(0).Item("資料日期") = strDesc
+            ' Print date in Minguo form; e.g. 5 July 2024 gives "113/07/05".
+            dt.Rows(0).Item("列印日期") = (Now.Year - 1911) & "/" & Format(Now.Date, "MM/dd")
 
-        ' Per budget row from GetBgtDT. 預算金額 holds ";"-separated amounts and needs at least three
-        ' parts: the first is the budget, the second and third together are the adjustment. E.g.
-        ' "1000;200;-50" with 會簽數 300 and 標餘款 100 gives budget 1000, adjustment 150, available
-        ' 1150 and remaining 750. Fewer than three parts makes the index throw.
-        Dim 全年預算數 As Double = 0, 增減調整數 As Double = 0, 全年可用數 As Double = 0, 全年簽證數 As Double = 0, 保留標餘款 As Double = 0, 剩餘可用數 As Double = 0
-        ' Totals are set to 0 only when GetBgtDT returned rows. With no rows, these columns stay
-        ' empty.
-        If dtBgt.Rows.Count > 0 Then
-            Dim rwTotal As DataRow = dt.Rows(0)
-            ' 合計項目設定為0
-            rwTotal("全年預算數經常門") = 0
-            rwTotal("增減調整數經常門") = 0
-            rwTotal("全年可用數經常門") = 0
-            rwTotal("全年簽證數經常門") = 0
-            rwTotal("保留標餘款經常門") = 0
-            rwTotal("剩餘可用數經常門") = 0
+            ' Per budget row from GetBgtDT. 預算金額 holds ";"-separated amounts and needs at least three
+            ' parts: the first is the budget, the second and third together are the adjustment. E.g.
+            ' "1000;200;-50" with 會簽數 300 and 標餘款 100 gives budget 1000, adjustment 150, available
+            ' 1150 and remaining 750. Fewer than three parts makes the index throw.
+            Dim 全年預算數 As Double = 0, 增減調整數 As Double = 0, 全年可用數 As Double = 0, 全年簽證數 As Double = 0, 保留標餘款 As Double = 0, 剩餘可用數 As Double = 0
+            ' Totals are set to 0 only when GetBgtDT returned rows. With no rows, these columns stay
+            ' empty.
+            If dtBgt.Rows.Count > 0 Then
+                Dim rwTotal As DataRow = dt.Rows(0)
+                ' 合計項目設定為0
+                rwTotal("全年預算數經常門") = 0
+                rwTotal("增減調整數經常門") = 0
+                rwTotal("全年可用數經常門") = 0
+                rwTotal("全年簽證數經常門") = 0
+                rwTotal("保留標餘款經常門") = 0
+                rwTotal("剩餘可用數經常門") = 0
 
-            rwTotal("全年預算數資本門") = 0
-            rwTotal("增減調整數資本門") = 0
-            rwTotal("全年可用數資本門") = 0
-            rwTotal("全年簽證數資本門") = 0
-            rwTotal("保留標餘款資本門") = 0
-            rwTotal("剩餘可用數資本門") = 0
+                rwTotal("全年預算數資本門") = 0
+                rwTotal("增減調整數資本門") = 0
+                rwTotal("全年可用數資本門") = 0
+                rwTotal("全年簽證數資本門") = 0
+                rwTotal("保留標餘款資本門") = 0
+                rwTotal("剩餘可用數資本門") = 0
 
-            rwTotal("全年預算數") = 0
-            rwTotal("增減調整數") = 0
-            rwTotal("全年可用數") = 0
-            rwTotal("全年簽證數") = 0
-            rwTotal("保留標餘款") = 0
-            rwTotal("剩餘可用數") = 0
+                rwTotal("全年預算數") = 0
+                rwTotal("增減調整數") = 0
+                rwTotal("全年可用數") = 0
+                rwTotal("全年簽證數") = 0
+                rwTotal("保留標餘款") = 0
+                rwTotal("剩餘可用數") = 0
 
-            ' 計算金額
-            For i As Integer = 0 To dtBgt.Rows.Count - 1
-                ' 全年預算數
-                全年預算數 = Val(dtBgt.Rows(i).Item("預算金額").split(";")(0) & "")
-                ' 增減數
-                增減調整數 = Val(dtBgt.Rows(i).Item("預算金額").split(";")(1)) + Val(dtBgt.Rows(i).Item("預算金額").split(";")(2))
-                ' 全年可用數
-                全年可用數 = 全年預算數 + 增減調整數
-                ' 全年簽證數
-                全年簽證數 = Val(dtBgt.Rows(i).Item("會簽數") & "")
-                ' 保留標餘款
-                保留標餘款 = Val(dtBgt.Rows(i).Item("標餘款") & "")
-                ' 剩餘可用數
-                剩餘可用數 = 全年可用數 - 全年簽證數 - 保留標餘款
+                ' 計算金額
+                For i As Integer = 0 To dtBgt.Rows.Count - 1
+                    ' 全年預算數
+                    全年預算數 = Val(dtBgt.Rows(i).Item("預算金額").split(";")(0) & "")
+                    ' 增減數
+                    增減調整數 = Val(dtBgt.Rows(i).Item("預算金額").split(";")(1)) + Val(dtBgt.Rows(i).Item("預算金額").split(";")(2))
+                    ' 全年可用數
+                    全年可用數 = 全年預算數 + 增減調整數
+                    ' 全年簽證數
+                    全年簽證數 = Val(dtBgt.Rows(i).Item("會簽數") & "")
+                    ' 保留標餘款
+                    保留標餘款 = Val(dtBgt.Rows(i).Item("標餘款") & "")
+                    ' 剩餘可用數
+                    剩餘可用數 = 全年可用數 - 全年簽證數 - 保留標餘款
 
-                ' Kind "1" goes to the 經常門 columns. Any other value, including empty, goes to 資本門.
-                ' The plain columns sum both.
-                If dtBgt.Rows(i).Item("acvAccKind") = "1" Then
-                    rwTotal("全年預算數經常門") += 全年預算數
-                    rwTotal("增減調整數經常門") += 增減調整數
-                    rwTotal("全年可用數經常門") += 全年可用數
-                    rwTotal("全年簽證數經常門") += 全年簽證數
-                    rwTotal("保留標餘款經常門") += 保留標餘款
-                    rwTotal("剩餘可用數經常門") += 剩餘可用數
-                Else
-                    rwTotal("全年預算數資本門") += 全年預算數
-                    rwTotal("增減調整數資本門") += 增減調整數
-                    rwTotal("全年可用數資本門") += 全年可用數
-                    rwTotal("全年簽證數資本門") += 全年簽證數
-                    rwTotal("保留標餘款資本門") += 保留標餘款
-                    rwTotal("剩餘可用數資本門") += 剩餘可用數
-                End If
+                    ' Kind "1" goes to the 經常門 columns. Any other value, including empty, goes to 資本門.
+                    ' The plain columns sum both.
+                    If dtBgt.Rows(i).Item("acvAccKind") = "1" Then
+                        rwTotal("全年預算數經常門") += 全年預算數
+                        rwTotal("增減調整數經常門") += 增減調整數
+                        rwTotal("全年可用數經常門") += 全年可用數
+                        rwTotal("全年簽證數經常門") += 全年簽證數
+                        rwTotal("保留標餘款經常門") += 保留標餘款
+                        rwTotal("剩餘可用數經常門") += 剩餘可用數
+                    Else
+                        rwTotal("全年預算數資本門") += 全年預算數
+                        rwTotal("增減調整數資本門") += 增減調整數
+                        rwTotal("全年可用數資本門") += 全年可用數
+                        rwTotal("全年簽證數資本門") += 全年簽證數
+                        rwTotal("保留標餘款資本門") += 保留標餘款
+                        rwTotal("剩餘可用數資本門") += 剩餘可用數
+                    End If
 
-                rwTotal("全年預算數") += 全年預算數
-                rwTotal("增減調整數") += 增減調整數
-                rwTotal("全年可用數") += 全年可用數
-                rwTotal("全年簽證數") += 全年簽證數
-                rwTotal("保留標餘款") += 保留標餘款
-                rwTotal("剩餘可用數") += 剩餘可用數
-            Next
-            ' The source always shows 全部, whatever was picked in DDLVisa and DDLPay.
-            dt.Rows(0).Item("預算來源") = "全部"
-            dt.Rows(0).Item("經費單位") = strAcvBgtDepName
-        End If
+                    rwTotal("全年預算數") += 全年預算數
+                    rwTotal("增減調整數") += 增減調整數
+                    rwTotal("全年可用數") += 全年可用數
+                    rwTotal("全年簽證數") += 全年簽證數
+                    rwTotal("保留標餘款") += 保留標餘款
+                    rwTotal("剩餘可用數") += 剩餘可用數
+                Next
+                ' The source always shows 全部, whatever was picked in DDLVisa and DDLPay.
+                dt.Rows(0).Item("預算來源") = "全部"
+                dt.Rows(0).Item("經費單位") = strAcvBgtDepName
+            End If
 
-        SqlCnPlan.Close()
+        Finally
+            SqlCnPlan.Close()
+        End Try
 
         ExcelHelper.ShowExcelObj.ShowExcel(dt, "Report41.xls")
 
