@@ -102,7 +102,7 @@ Public Class FrmReport41
             ' The plan list must be filled first, because LoadOulData reads
             ' DDLPlanName.SelectedValue to pick the year and plan for the outlay list.
             Call LoadPlanData()
-            Call GetProviesPlan()
+            Call GetPreviousPlan()
             Call LoadOulData()
         End If
     End Sub
@@ -121,11 +121,11 @@ Public Class FrmReport41
     ''' item; Insert throws when the list holds fewer items than the index. BtnPrint_Click maps "A"
     ''' to budget kind "0" and "B" to kind "1".
     ''' </summary>
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim cmdString As String = GetLastPlanCodeSQL(GetFlag:=2, JoinCodeFlag:=":")
         Dim dtPlan As DataTable = MsDbFun.GetDbTable(cmdString)
-        For Bi As Integer = 0 To dtPlan.Rows.Count - 1
-            WebDDListFun.AddItem(DDLPlanName.Items, dtPlan.Rows(Bi).Item(0), dtPlan.Rows(Bi).Item(1))
+        For i As Integer = 0 To dtPlan.Rows.Count - 1
+            WebDDListFun.AddItem(DDLPlanName.Items, dtPlan.Rows(i).Item(0), dtPlan.Rows(i).Item(1))
         Next
         '執行狀況(以前年度本年度) 
         Dim LI As New ListItem
@@ -144,28 +144,28 @@ Public Class FrmReport41
     ''' year and no plan code.
     ''' </summary>
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
-        Dim WorkYearStr As Integer = 0, PlanCode As String = "", Code As String
+        Dim WorkYear As Integer = 0, PlanCode As String = "", Code As String
         If DDLPlanName.SelectedValue <> "" Then
             Dim ArPlanCode() As String = DDLPlanName.SelectedValue.Split(":")
             If UBound(ArPlanCode) = 1 Then
-                WorkYearStr = Val(ArPlanCode(0))
+                WorkYear = Val(ArPlanCode(0))
                 PlanCode = ArPlanCode(1)
             Else
-                WorkYearStr = intDefYear
+                WorkYear = intDefYear
                 PlanCode = ""
             End If
         Else
-            WorkYearStr = intDefYear
+            WorkYear = intDefYear
             PlanCode = ""
         End If
         ' Each item value is "codeVer:outlayCode", the form BtnPrint_Click splits on ":". STR pads
         ' to ten characters, and LTRIM strips that padding.
-        WebDDListFun.SetItems(Me.DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", WorkYearStr, Nothing, PlanCode, Nothing, Date.Today.Date, Nothing, ":", True, Nothing, Code, Nothing), "......", Nothing, False, False)
+        WebDDListFun.SetItems(Me.DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", WorkYear, Nothing, PlanCode, Nothing, Date.Today.Date, Nothing, ":", True, Nothing, Code, Nothing), "......", Nothing, False, False)
 
         If parOulCode <> Nothing Then
             ' parOulCode is a bare outlay code. It is looked up as "year:code", so the year prefix
             ' must match the one used to build the list.
-            DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(WorkYearStr = 0, intDefYear & ":" & parOulCode, WorkYearStr & ":" & parOulCode))
+            DDLOul.SelectedIndex = WebDDListFun.FindIdx(DDLOul.Items, IIf(WorkYear = 0, intDefYear & ":" & parOulCode, WorkYear & ":" & parOulCode))
         End If
     End Sub
 
@@ -789,7 +789,7 @@ Public Class FrmReport41
         ' ROLLUP. Aliases built by the helpers must match the names GetSelectTxt reads.
         Dim sb As New StringBuilder
         sb.Append("  Select " & vbCrLf)
-        sb.Append(GetGropBySelectTxt(parEDate, parPPass, parAdjMoneyAccKindSeparateFlag) & vbCrLf)
+        sb.Append(GetGroupBySelectTxt(parEDate, parPPass, parAdjMoneyAccKindSeparateFlag) & vbCrLf)
         sb.Append("  From ( " & vbCrLf)
         sb.Append("  Select " & vbCrLf)
         sb.Append(GetSelectTxt(parAdjMoneyAccKindSeparateFlag) & vbCrLf)
@@ -875,7 +875,7 @@ Public Class FrmReport41
         sb.Append("  ) DS " & vbCrLf)
         ' ROLLUP also produces subtotals per year and per year plus case. HAVING keeps only the
         ' grand total, where all three columns are grouped, and the full detail rows.
-        ' GetGropBySelectTxt keys its CASE expressions on the same GROUPING tests.
+        ' GetGroupBySelectTxt keys its CASE expressions on the same GROUPING tests.
         sb.Append("  Group By acmYear, acmNo, acmWordNum " & vbCrLf)
         sb.Append("  WITH ROLLUP " & vbCrLf)
         sb.Append("  HAVING " & vbCrLf)
@@ -1134,37 +1134,37 @@ Public Class FrmReport41
         sqlstr = GetPlanOulName_VSqlTxt("2")
         ret = MsDbFun.GetDbTable(sqlstr, pc, parSqlCn)
 
-        Dim strPlaneOulName As String
+        Dim strPlanOulName As String
         ' Sorting by plan and then outlay code is what lets the loop spot a new plan or outlay by
         ' comparing each row with the previous one.
         ret.DefaultView.Sort = "acvPlanCode, acvOutlayCode"
-        strPlaneOulName = ""
+        strPlanOulName = ""
         For I As Integer = 0 To ret.DefaultView.Count - 1
             If I > 0 Then
                 If ret.DefaultView(I).Item("acvPlanCode") & "" <> ret.DefaultView(I - 1).Item("acvPlanCode") & "" Then
-                    If strPlaneOulName <> "" Then
-                        strPlaneOulName = strPlaneOulName & vbLf
+                    If strPlanOulName <> "" Then
+                        strPlanOulName = strPlanOulName & vbLf
                     End If
-                    strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                    strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
                 Else
                     If ret.DefaultView(I).Item("acvOutlayCode") & "" <> ret.DefaultView(I - 1).Item("acvOutlayCode") & "" Then
-                        If strPlaneOulName <> "" Then
-                            strPlaneOulName = strPlaneOulName & vbLf
+                        If strPlanOulName <> "" Then
+                            strPlanOulName = strPlanOulName & vbLf
                         End If
-                        strPlaneOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
+                        strPlanOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
                     End If
                 End If
             Else
-                If strPlaneOulName <> "" Then
-                    strPlaneOulName = strPlaneOulName & vbLf
+                If strPlanOulName <> "" Then
+                    strPlanOulName = strPlanOulName & vbLf
                 End If
-                strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
             End If
 
         Next I
         ret.AcceptChanges()
 
-        Return strPlaneOulName
+        Return strPlanOulName
     End Function
 
     '借用此 Function 取得 actVisa2 科目
@@ -1233,34 +1233,34 @@ Public Class FrmReport41
         sqlstr = GetPlanOulName_V2SqlTxt(parDate, "2")
         ret = MsDbFun.GetDbTable(sqlstr, pc, parSqlCn)
 
-        Dim strPlaneOulName As String
+        Dim strPlanOulName As String
         ret.DefaultView.Sort = "acvPlanCode, acvOutlayCode"
-        strPlaneOulName = ""
+        strPlanOulName = ""
         For I As Integer = 0 To ret.DefaultView.Count - 1
             If I > 0 Then
                 If ret.DefaultView(I).Item("acvPlanCode") & "" <> ret.DefaultView(I - 1).Item("acvPlanCode") & "" Then
-                    If strPlaneOulName <> "" Then
-                        strPlaneOulName = strPlaneOulName & vbLf
+                    If strPlanOulName <> "" Then
+                        strPlanOulName = strPlanOulName & vbLf
                     End If
-                    strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                    strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
                 Else
                     If ret.DefaultView(I).Item("acvOutlayCode") & "" <> ret.DefaultView(I - 1).Item("acvOutlayCode") & "" Then
-                        If strPlaneOulName <> "" Then
-                            strPlaneOulName = strPlaneOulName & vbLf
+                        If strPlanOulName <> "" Then
+                            strPlanOulName = strPlanOulName & vbLf
                         End If
-                        strPlaneOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
+                        strPlanOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
                     End If
                 End If
             Else
-                If strPlaneOulName <> "" Then
-                    strPlaneOulName = strPlaneOulName & vbLf
+                If strPlanOulName <> "" Then
+                    strPlanOulName = strPlanOulName & vbLf
                 End If
-                strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
             End If
         Next I
         ret.AcceptChanges()
 
-        Return strPlaneOulName
+        Return strPlanOulName
     End Function
 
     '借用此 Function 取得 actPay 科目
@@ -1327,34 +1327,34 @@ Public Class FrmReport41
         sqlstr = GetPlanOulName_V2SqlTxt(parDate, "2")
         ret = MsDbFun.GetDbTable(sqlstr, pc, parSqlCn)
 
-        Dim strPlaneOulName As String
+        Dim strPlanOulName As String
         ret.DefaultView.Sort = "acvPlanCode, acvOutlayCode"
-        strPlaneOulName = ""
+        strPlanOulName = ""
         For I As Integer = 0 To ret.DefaultView.Count - 1
             If I > 0 Then
                 If ret.DefaultView(I).Item("acvPlanCode") & "" <> ret.DefaultView(I - 1).Item("acvPlanCode") & "" Then
-                    If strPlaneOulName <> "" Then
-                        strPlaneOulName = strPlaneOulName & vbLf
+                    If strPlanOulName <> "" Then
+                        strPlanOulName = strPlanOulName & vbLf
                     End If
-                    strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                    strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
                 Else
                     If ret.DefaultView(I).Item("acvOutlayCode") & "" <> ret.DefaultView(I - 1).Item("acvOutlayCode") & "" Then
-                        If strPlaneOulName <> "" Then
-                            strPlaneOulName = strPlaneOulName & vbLf
+                        If strPlanOulName <> "" Then
+                            strPlanOulName = strPlanOulName & vbLf
                         End If
-                        strPlaneOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
+                        strPlanOulName &= "　" & ret.DefaultView(I).Item("oulOutlayName")
                     End If
                 End If
             Else
-                If strPlaneOulName <> "" Then
-                    strPlaneOulName = strPlaneOulName & vbLf
+                If strPlanOulName <> "" Then
+                    strPlanOulName = strPlanOulName & vbLf
                 End If
-                strPlaneOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
+                strPlanOulName &= ret.DefaultView(I).Item("plnPlanName") & vbLf & "　" & ret.DefaultView(I).Item("oulOutlayName")
             End If
         Next I
         ret.AcceptChanges()
 
-        Return strPlaneOulName
+        Return strPlanOulName
     End Function
 
 #End Region
@@ -1608,7 +1608,7 @@ Public Class FrmReport41
     ''' total row. The cut-off date and pay-pass flag go into the function calls as quoted literals
     ''' with quotes doubled; with no cut-off, Null is passed.
     ''' </summary>
-    Private Function GetGropBySelectTxt(ByVal parEDate As String, ByVal parPPassFlag As String, Optional ByVal parAdjMoneyAccKindSeparateFlag As Boolean = False) As String
+    Private Function GetGroupBySelectTxt(ByVal parEDate As String, ByVal parPPassFlag As String, Optional ByVal parAdjMoneyAccKindSeparateFlag As Boolean = False) As String
         Dim sb As New System.Text.StringBuilder
 
         ' 只列KEY.總預算號 1.年度 2.預算號
@@ -1721,7 +1721,7 @@ Public Class FrmReport41
     ''' Counterpart for GetSelectTxtV1. Its text columns have no GROUPING guard, so the total row
     ''' gets the Max across all cases. It always passes parEDate as a literal and has no 會簽數 column.
     ''' </summary>
-    Private Function GetGropBySelectTxtV1(ByVal parEDate As String, ByVal parPPassFlag As String) As String
+    Private Function GetGroupBySelectTxtV1(ByVal parEDate As String, ByVal parPPassFlag As String) As String
         Dim sb As New System.Text.StringBuilder
 
         ' 只列KEY.總預算號 1.年度 2.預算號
