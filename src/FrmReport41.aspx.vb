@@ -144,7 +144,7 @@ Public Class FrmReport41
     ''' year and no plan code.
     ''' </summary>
     Private Sub LoadOulData(Optional ByVal parOulCode As String = Nothing)
-        Dim WorkYear As Integer = 0, PlanCode As String = "", Code As String
+        Dim WorkYear As Integer = 0, PlanCode As String = ""
         If DDLPlanName.SelectedValue <> "" Then
             Dim ArPlanCode() As String = DDLPlanName.SelectedValue.Split(":")
             If UBound(ArPlanCode) = 1 Then
@@ -160,7 +160,7 @@ Public Class FrmReport41
         End If
         ' Each item value is "codeVer:outlayCode", the form BtnPrint_Click splits on ":". STR pads
         ' to ten characters, and LTRIM strips that padding.
-        WebDDListFun.SetItems(Me.DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", WorkYear, Nothing, PlanCode, Nothing, Date.Today.Date, Nothing, ":", True, Nothing, Code, Nothing), "......", Nothing, False, False)
+        WebDDListFun.SetItems(Me.DDLOul, DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", WorkYear, Nothing, PlanCode, Nothing, Date.Today.Date, Nothing, ":", True, Nothing, Nothing, Nothing), "......", Nothing, False, False)
 
         If parOulCode <> Nothing Then
             ' parOulCode is a bare outlay code. It is looked up as "year:code", so the year prefix
